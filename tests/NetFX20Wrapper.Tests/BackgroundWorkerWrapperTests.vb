@@ -6,8 +6,8 @@ Public Class BackgroundWorkerWrapperTests
     Private Shared ReadOnly Timeout As TimeSpan = TimeSpan.FromSeconds(10)
 
     Private ReadOnly wrapper As New BackgroundWorkerWrapper()
-    ' The delegates stay referenced while their pointers are in use.
-    Private ReadOnly procedures As New List(Of [Delegate])
+    ' Kept in a field while its pointer is in use.
+    Private procedure As [Delegate]
     Private ReadOnly started As New ManualResetEventSlim()
     Private ReadOnly release As New ManualResetEventSlim()
     Private ReadOnly completed As New ManualResetEventSlim()
@@ -37,8 +37,7 @@ Public Class BackgroundWorkerWrapperTests
     ''' </summary>
     Private Function PointerTo(procedureName As String) As IntPtr
         Dim doWorkType = GetType(BackgroundWorkerWrapper).GetNestedType("DoWork", BindingFlags.NonPublic)
-        Dim procedure = [Delegate].CreateDelegate(doWorkType, Me, procedureName)
-        procedures.Add(procedure)
+        procedure = [Delegate].CreateDelegate(doWorkType, Me, procedureName)
         Return Marshal.GetFunctionPointerForDelegate(procedure)
     End Function
 
