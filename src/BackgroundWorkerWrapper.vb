@@ -46,8 +46,9 @@ Public Class BackgroundWorkerWrapper
     End Sub
 
     Private Sub backgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles backgroundWorker.RunWorkerCompleted
-         ' The stored results are raised instead of wrapping e, so Error and Cancelled carry only
-         ' what the callback set.
+         ' The stored results are raised, so Error and Cancelled carry what the callback set; if
+         ' the callback threw, e is wrapped instead, so its exception is reported.
+         If e.Error IsNot Nothing Then results = New RunWorkerCompletedEventArgsWrapper(e)
          RaiseEvent RunWorkerCompleted(sender, results)
     End Sub
 

@@ -70,6 +70,10 @@ Public Class BackgroundWorkerWrapperTests
         e.Error.Description = "Type mismatch: " & argument
     End Sub
 
+    Public Sub ThrowBadInput(ByRef argument As Object, ByRef e As RunWorkerCompletedEventArgsWrapper)
+        Throw New ArgumentException("bad input")
+    End Sub
+
     <Theory>
     <InlineData(GetType(BackgroundWorkerWrapper), "0822fc5a-6e89-423f-a647-c58713a924e0", "03516140-e531-4c80-9c13-fb4ed5ec8824")>
     <InlineData(GetType(ErrorInfo), "4881d9da-a8f7-4571-bb68-4694a14a509c", "5e4250aa-44e5-45a6-9f65-7fdf7132226e")>
@@ -143,6 +147,19 @@ Public Class BackgroundWorkerWrapperTests
 
         Assert.Equal(13, completion.Error.Number)
         Assert.Equal("Type mismatch: ten", completion.Error.Description)
+    End Sub
+
+    <Fact>
+    Public Sub AnExceptionFromTheProcedureOnAWorkerThreadReachesTheCompletion()
+        wrapper.RunWorkerAsync(PointerTo(NameOf(Square)), 7)
+        Assert.True(completed.Wait(Timeout))
+        completed.Reset()
+
+        wrapper.RunWorkerAsync(PointerTo(NameOf(ThrowBadInput)), 7)
+        Assert.True(completed.Wait(Timeout))
+        Assert.Null(completion.GetResult())
+        Assert.Equal(-1, completion.Error.Number)
+        Assert.Equal("bad input", completion.Error.Description)
     End Sub
 
     <Fact>
